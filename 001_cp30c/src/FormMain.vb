@@ -1,0 +1,130 @@
+Imports System.ComponentModel
+Imports System.IO
+
+Public Class FormMain
+    Private Sub FormMain_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+        RestoreWindow(Me, "")
+        LoadCaptions(Me, Me.Name)
+        ' Must follow LoadCaptions: the label sizes itself to its loaded caption, and the port box
+        ' sits 5 pixels past its right edge.
+        TextPort.Left = LabelPort.Left + LabelPort.Width + 5
+        TextPort.Top = LabelPort.Top
+        TextPort.Text = ReadINI(LocalINI, "httpd", "port", "27084", False)
+        EnableForm()
+    End Sub
+
+    Private Sub DisableForm()
+        Me.Cursor = Cursors.WaitCursor
+        Me.Enabled = False
+    End Sub
+
+    Private Sub EnableForm()
+        Dim b As Boolean = True
+        ' Restarting the timer here means the next refresh comes a full 1000 ms after this one.
+        Timer1.Stop()
+        Me.Cursor = Cursors.Default
+        If (IsServerRunning()) Then
+            ButtonPass.Enabled = b And AdminUser
+            ButtonStart.Enabled = False
+            ButtonStop.Enabled = b And AdminUser
+            ButtonAccess.Enabled = True
+            ' The port can be saved only while the server is stopped.
+            ButtonSave.Enabled = False
+        Else
+            ButtonPass.Enabled = False
+            ButtonStart.Enabled = b And AdminUser
+            ButtonStop.Enabled = False
+            ButtonAccess.Enabled = False
+            ButtonSave.Enabled = b And AdminUser
+        End If
+
+        If (IsAdminUser()) Then
+            ButtonAdmin.Enabled = False
+            ' The setup path is relative to the current directory, not the program folder.
+            ButtonUpdate.Enabled = b And File.Exists("updates\cp30c.setup.exe")
+        Else
+            ButtonAdmin.Enabled = True
+            ButtonUpdate.Enabled = False
+        End If
+        Me.Enabled = True
+        Timer1.Start()
+    End Sub
+    Private Sub FormMain_Closing(sender As Object, e As CancelEventArgs) Handles MyBase.Closing
+        SaveWindow(Me, "")
+    End Sub
+
+    Private Sub ButtonStart_Click(sender As Object, e As EventArgs) Handles ButtonStart.Click
+        DisableForm()
+        StartServerOrService()
+        EnableForm()
+    End Sub
+
+    Private Sub ButtonStop_Click(sender As Object, e As EventArgs) Handles ButtonStop.Click
+        If (MessageBox.Show(GetMsg(Me.Name, "VerifyStop", ""), QuestionTitle, MessageBoxButtons.YesNo) = DialogResult.Yes) Then
+            DisableForm()
+            StopServerOrService()
+            EnableForm()
+        End If
+    End Sub
+
+    Private Sub ButtonAccess_Click(sender As Object, e As EventArgs) Handles ButtonAccess.Click
+        Dim host As String = "localhost"
+        Dim port As String = TextPort.Text
+        Dim url As String = "http://" + host + ":" + port
+        Dim startInfo As New ProcessStartInfo With {
+            .UseShellExecute = True,
+            .FileName = url
+        }
+        Process.Start(startInfo)
+    End Sub
+
+    Private Sub ButtonSave_Click(sender As Object, e As EventArgs) Handles ButtonSave.Click
+        WriteINI(LocalINI, "httpd", "port", TextPort.Text)
+        MsgBox(GetMsg(Me.Name, "Restart", ""), MsgBoxStyle.OkOnly, MessageTitle)
+    End Sub
+
+    Private Sub GroupBox2_Enter(sender As Object, e As EventArgs) Handles GroupBox2.Enter
+
+    End Sub
+
+    Private Sub Timer1_Tick(sender As Object, e As EventArgs) Handles Timer1.Tick
+        EnableForm()
+    End Sub
+
+    Private Sub ButtonAdmin_Click(sender As Object, e As EventArgs) Handles ButtonAdmin.Click
+        RunAsAdmin()
+    End Sub
+
+    Private Sub FormMain_Shown(sender As Object, e As EventArgs) Handles MyBase.Shown
+        ' Focus returns False on a disabled button, so focus falls back from Access to Admin to
+        ' Start.
+        If (Not ButtonAccess.Focus()) Then
+            If (Not ButtonAdmin.Focus()) Then
+                ButtonStart.Focus()
+            End If
+
+        End If
+    End Sub
+
+    Private Sub ButtonUpdate_Click(sender As Object, e As EventArgs) Handles ButtonUpdate.Click
+        If (MsgBox(GetMsg(Me.Name, "msgupdate", ""), MsgBoxStyle.YesNo, QuestionTitle) = MsgBoxResult.Yes) Then
+            Me.Cursor = Cursors.WaitCursor
+            DisableForm()
+            Process.Start("updates\cp30c.setup.exe", "/SILENT /NORESTART /CLOSEAPPLICATIONS /SP-")
+            ' Process.Start does not wait, so the panel exits while setup runs.
+            Application.Exit()
+        End If
+    End Sub
+
+    Private Sub ButtonPass_Click(sender As Object, e As EventArgs) Handles ButtonPass.Click
+        If (IsAdminUser()) Then
+            Dim results As String = ""
+            Dim errors As String = ""
+            RunClient(New String() {"-passcode"}, True, results, errors)
+            ' Clipboard.SetText rejects an empty string, so this needs the client to write the
+            ' passcode into results.
+            Clipboard.SetText(results)
+            MsgBox(GetMsg(Me.Name, "msgpass", ""), MsgBoxStyle.OkOnly + MsgBoxStyle.Information, MessageTitle)
+        End If
+    End Sub
+End Class
