@@ -81,7 +81,7 @@ Module Program
             ' %09 is an encoded tab. A single argument in that form is decoded and split like the
             ' CPDATA variable.
             If args(0).Contains("%09") Then
-                envvars = envvars.Replace("+", "%20")
+                args(0) = args(0).Replace("+", "%20")
                 envvars = Uri.UnescapeDataString(args(0))
                 args = envvars.Split(vbTab)
             Else
@@ -324,7 +324,7 @@ Module Program
                 Try
                     DocImage = Image.FromFile(filename)
                     DocPages = DocImage.FrameDimensionsList
-                    DocPage = 1
+                    DocPage = 0
                 Catch ex As Exception
                     errmsg = "permerr-print-fileinvalid" + vbTab + filename
                 End Try
@@ -532,8 +532,8 @@ PrintComplete:
                 e.Graphics.DrawImage(DocImage, 0, 0, W, H)
                 e.HasMorePages = False 'No more pages.
             Case "tif", "tiff"
-                Dim frame As New FrameDimension(DocPages(DocPage))
-                DocImage.SelectActiveFrame(frame, 0)
+                Dim frame As New FrameDimension(DocPages(0))
+                DocImage.SelectActiveFrame(frame, DocPage)
                 DocPage += 1
 
                 Dim percent As Double = 1
@@ -548,7 +548,7 @@ PrintComplete:
 
                 'Since printing is asynchronous, HasMorePages controls when next
                 'page raised to print.
-                If DocPage >= DocPages.Length Then
+                If DocPage >= DocImage.GetFrameCount(frame) Then
                     e.HasMorePages = False 'No more pages.
                 Else
                     e.HasMorePages = True 'More pages.
