@@ -1,0 +1,38 @@
+using System;
+using System.Diagnostics;
+using System.IO;
+using Xunit;
+
+namespace cpupdater.Tests
+{
+    public class UpdaterTests
+    {
+        // The native cpupdater.exe that the build puts in the product folder, bin/ at the top.
+        static readonly string Product = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../../bin"));
+
+        [Fact]
+        public void WithoutAnInstallerItOnlyLogsThatNoneIsPresent()
+        {
+            string folder = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName());
+            Directory.CreateDirectory(folder);
+            File.Copy(Path.Combine(Product, "cpupdater.exe"), Path.Combine(folder, "cpupdater.exe"));
+            var info = new ProcessStartInfo(Path.Combine(folder, "cpupdater.exe")) { UseShellExecute = false, WorkingDirectory = folder };
+            info.EnvironmentVariables["MONO_EVENTLOG_TYPE"] = "local:" + Path.Combine(folder, "events");
+            Process.Start(info).WaitForExit();
+
+            Assert.Equal("CirrusPrint Client update: no installer present\r\n", File.ReadAllText(Path.Combine(folder, "cpupdater.log")));
+            Assert.Equal(new[] { "cpupdater.exe", "cpupdater.log" }, Array.ConvertAll(Directory.GetFiles(folder), Path.GetFileName));
+        }
+
+        // The runner is started with "-parallel none -noshadow" (build.sh).
+        [Fact]
+        public void ArgumentsMatchEitherPrefixAndTakeTheNextValue()
+        {
+            Assert.True(Module1.ArgExists("/NoShadow"));
+            Assert.True(Module1.ArgExists("parallel"));
+            Assert.False(Module1.ArgExists("shadow"));
+            Assert.Equal("none", Module1.ArgValue("-parallel"));
+            Assert.Equal("", Module1.ArgValue("noshadow"));
+        }
+    }
+}
