@@ -42,8 +42,6 @@ Module Server
             If listener.Pending() Then
                 Using client As TcpClient = listener.AcceptTcpClient(), stream As NetworkStream = client.GetStream()
                     Dim reader As New StreamReader(stream)
-                    Dim line As String = reader.ReadLine()
-                    Console.WriteLine(line)
                     While Not String.IsNullOrEmpty(reader.ReadLine())
                     End While
                     Dim page As String = "<html><body>cp30c.http stand-in, process " & Process.GetCurrentProcess().Id & ", port " & port & "</body></html>"
