@@ -395,7 +395,7 @@ LoadComplete:
 
         'VB will throw a default print error if we have no perm to print to this printer!
         Dim PS As PrinterSettings = PD.PrinterSettings
-        Dim PageSet As PageSettings = PS.DefaultPageSettings
+        Dim PageSet As PageSettings = PD.DefaultPageSettings
         PS.PrinterName = printername
         If Not PS.IsValid Then
             printreturn = "permerr-printer" + vbTab + printername
@@ -414,7 +414,7 @@ LoadComplete:
         If optCollate > 0 Then PS.Collate = True
 
         'Configure duplex printing if supported.
-        If optDuplex > 0 And PS.CanDuplex Then
+        If optDuplex >= 0 And PS.CanDuplex Then
             Select Case optDuplex
                 Case 0 'Simplex (no duplex)
                     PS.Duplex = Duplex.Simplex
@@ -481,6 +481,7 @@ LoadComplete:
                 While PrintFont.Height * MaxRows > PArea.Height
                     Pts -= 0.1
                     If Pts < 6 Then Exit While
+                    PrintFont = New Font("Lucida Sans Typewriter", Pts)
                 End While
                 'Re-Adjust Pitch
                 PrintFont = New Font("Lucida Sans Typewriter", Pts)
@@ -658,12 +659,13 @@ PrintComplete:
         'Return contents of a UTF-8 text file as string
         Try
             'read the ini file
-            Dim ini As FileStream = File.Open(filename, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
-            If ini.Length = 0 Then Return ""
-            Dim buffer(CInt(ini.Length) - 1) As Byte
-            ini.Read(buffer, 0, ini.Length)
-            ini.Close()
-            Return utf8.GetString(buffer)
+            Using ini As FileStream = File.Open(filename, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
+                If ini.Length = 0 Then Return ""
+                Dim buffer(CInt(ini.Length) - 1) As Byte
+                ini.Read(buffer, 0, ini.Length)
+                ini.Close()
+                Return utf8.GetString(buffer)
+            End Using
         Catch ex As Exception
             ' Any read failure gives "", so ReadINI then falls back to its default value.
             Return "" 'no data or file could not be loaded
@@ -777,6 +779,7 @@ PrintComplete:
 
         Catch ex As System.Exception
             output = "Error: " + ex.Message
+            Console.Out.WriteLine(output)
 
         End Try
 

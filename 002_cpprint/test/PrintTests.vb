@@ -24,6 +24,13 @@ Public Class PrintTests
         Assert.Contains("NumCopies 3", File.ReadAllText(job.Output))
     End Sub
 
+    ' Options: colour, copies, collate, duplex, orientation 2 (landscape), priority, scale, source, size.
+    <Fact>
+    Public Sub OrientationAndPaperSizeReachTheDriverPrint()
+        Dim job = Printer.Print("d " & Printer.Data("lines.txt") & " cpprint Landscape 0/1/0/0/2/0/0//A4")
+        Assert.Contains("%%DocumentMedia: 297x210mm 841 594", File.ReadAllText(job.Output))
+    End Sub
+
     <Fact>
     Public Sub RawPrintingSendsTheBytesUnchanged()
         Dim job = Printer.Print("r " & Printer.Data("raw.prn") & " cpprint Raw")
