@@ -27,6 +27,7 @@ namespace cpupdater
             Log = new EventLog("Application");
             Log.Source = LOGSOURCE;
             LogFile = Path.GetDirectoryName(ThisProg) + @"\cpupdater.log";
+            Installer = Path.GetDirectoryName(ThisProg) + @"\" + Installer;
 
             try
             {
@@ -63,8 +64,6 @@ namespace cpupdater
                 return;
             }
 
-            // Relative path, so the installer is looked up under the current working directory,
-            // not the program's folder.
             if (!File.Exists(Conversions.ToString(Installer)))
             {
                 LogMsg("CirrusPrint Client update: no installer present");
@@ -83,7 +82,7 @@ namespace cpupdater
                         RunInstaller();
                     }
                     LogMsg("CirrusPrint Client Starting server back up");
-                    Process.Start("cp30c.exe", "/start");
+                    Process.Start(Path.GetDirectoryName(ThisProg) + @"\cp30c.exe", "/start");
                 }
             }
             else
@@ -166,7 +165,7 @@ namespace cpupdater
         {
             try
             {
-                Process.Start("cp30c.exe", "/stop").WaitForExit();
+                Process.Start(Path.GetDirectoryName(ThisProg) + @"\cp30c.exe", "/stop").WaitForExit();
             }
             catch (Exception ex)
             {
@@ -220,6 +219,7 @@ namespace cpupdater
                 try
                 {
                     proc.Kill();
+                    proc.WaitForExit();
                     LogMsg("CirrusPrint Client killed cpprint.exe " + proc.Id);
                 }
                 catch (Exception ex)
@@ -243,6 +243,7 @@ namespace cpupdater
                     if (!proc.HasExited)
                     {
                         proc.Kill();
+                        proc.WaitForExit();
                     }
                     LogMsg("CirrusPrint Client closed or killed cp30c.exe " + proc.Id);
                 }

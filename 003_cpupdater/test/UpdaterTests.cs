@@ -24,6 +24,21 @@ namespace cpupdater.Tests
             Assert.Equal(new[] { "cpupdater.exe", "cpupdater.log" }, Array.ConvertAll(Directory.GetFiles(folder), Path.GetFileName));
         }
 
+        [Fact]
+        public void FromAnotherFolderItFindsTheInstallerInItsOwn()
+        {
+            string folder = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName());
+            Directory.CreateDirectory(Path.Combine(folder, "updates"));
+            File.Copy(Path.Combine(Product, "cpupdater.exe"), Path.Combine(folder, "cpupdater.exe"));
+            File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "cp30c.setup.exe"), Path.Combine(folder, "updates", "cp30c.setup.exe"));
+            var info = new ProcessStartInfo(Path.Combine(folder, "cpupdater.exe")) { UseShellExecute = false, WorkingDirectory = Path.GetTempPath() };
+            info.EnvironmentVariables["MONO_EVENTLOG_TYPE"] = "local:" + Path.Combine(folder, "events");
+            Process.Start(info).WaitForExit();
+
+            // The run goes on to write its copy, which then carries out the update.
+            Assert.True(File.Exists(Path.Combine(folder, "cpupdater.temp.exe")));
+        }
+
         // The runner is started with "-parallel none -noshadow" (build.sh).
         [Fact]
         public void ArgumentsMatchEitherPrefixAndTakeTheNextValue()
