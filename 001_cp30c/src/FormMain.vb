@@ -40,8 +40,7 @@ Public Class FormMain
 
         If (IsAdminUser()) Then
             ButtonAdmin.Enabled = False
-            ' The setup path is relative to the current directory, not the program folder.
-            ButtonUpdate.Enabled = b And File.Exists("updates\cp30c.setup.exe")
+            ButtonUpdate.Enabled = b And File.Exists(HomeFolder & "\updates\cp30c.setup.exe")
         Else
             ButtonAdmin.Enabled = True
             ButtonUpdate.Enabled = False
@@ -69,7 +68,7 @@ Public Class FormMain
 
     Private Sub ButtonAccess_Click(sender As Object, e As EventArgs) Handles ButtonAccess.Click
         Dim host As String = "localhost"
-        Dim port As String = TextPort.Text
+        Dim port As String = ReadINI(LocalINI, "httpd", "port", "27084", True)
         Dim url As String = "http://" + host + ":" + port
         Dim startInfo As New ProcessStartInfo With {
             .UseShellExecute = True,
@@ -110,7 +109,7 @@ Public Class FormMain
         If (MsgBox(GetMsg(Me.Name, "msgupdate", ""), MsgBoxStyle.YesNo, QuestionTitle) = MsgBoxResult.Yes) Then
             Me.Cursor = Cursors.WaitCursor
             DisableForm()
-            Process.Start("updates\cp30c.setup.exe", "/SILENT /NORESTART /CLOSEAPPLICATIONS /SP-")
+            Process.Start(HomeFolder & "\updates\cp30c.setup.exe", "/SILENT /NORESTART /CLOSEAPPLICATIONS /SP-")
             ' Process.Start does not wait, so the panel exits while setup runs.
             Application.Exit()
         End If
@@ -121,10 +120,14 @@ Public Class FormMain
             Dim results As String = ""
             Dim errors As String = ""
             RunClient(New String() {"-passcode"}, True, results, errors)
-            ' Clipboard.SetText rejects an empty string, so this needs the client to write the
-            ' passcode into results.
-            Clipboard.SetText(results)
-            MsgBox(GetMsg(Me.Name, "msgpass", ""), MsgBoxStyle.OkOnly + MsgBoxStyle.Information, MessageTitle)
+            ' Clipboard.SetText rejects an empty string, so without a passcode the client's error
+            ' output is shown instead.
+            If results > "" Then
+                Clipboard.SetText(results)
+                MsgBox(GetMsg(Me.Name, "msgpass", ""), MsgBoxStyle.OkOnly + MsgBoxStyle.Information, MessageTitle)
+            ElseIf errors > "" Then
+                MsgBox(errors, MsgBoxStyle.Information, ErrorTitle)
+            End If
         End If
     End Sub
 End Class

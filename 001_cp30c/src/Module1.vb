@@ -294,7 +294,8 @@ Module Module1
                 For l As Integer = 1 To filelines.Length - 1
                     If InStr(LCase(filelines(l)), LCase(name) & "=") = 1 Then
                         ' found
-                        Return Replace(Replace(Replace(Mid(filelines(l), InStr(filelines(l), "=") + 1), "\n", vbLf), "\r", vbCr), "\\", "\")
+                        ' An escaped backslash is set aside first, so that "\\n" reads back as "\n".
+                        Return Replace(Replace(Replace(Replace(Mid(filelines(l), InStr(filelines(l), "=") + 1), "\\", vbNullChar), "\n", vbLf), "\r", vbCr), vbNullChar, "\")
                     End If
                 Next
             End If
@@ -393,14 +394,15 @@ Module Module1
         Try
             ' FileShare.ReadWrite allows reading a file another process holds open for writing.
             ' Missing, unreadable and empty files all return "".
-            Dim f As FileStream = File.Open(filename, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
-            If f.Length = CType(0, Long) Then
-                Return ""
-            End If
-            ReDim buf(CType(f.Length, Integer) - 1)
-            f.Read(buf, 0, CType(f.Length, Integer))
-            f.Close()
-            Return utf8.GetString(buf)
+            Using f As FileStream = File.Open(filename, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
+                If f.Length = CType(0, Long) Then
+                    Return ""
+                End If
+                ReDim buf(CType(f.Length, Integer) - 1)
+                f.Read(buf, 0, CType(f.Length, Integer))
+                f.Close()
+                Return utf8.GetString(buf)
+            End Using
         Catch ex As Exception
             Return ""
         End Try
@@ -587,7 +589,7 @@ Module Module1
 
                 For Each dc As DataGridViewColumn In dg.Columns
                     If dc.Name > "" Then
-                        dc.HeaderText = GetMsg(FormName, dc.Name)
+                        dc.HeaderText = GetMsg(FormName, dc.Name, dc.HeaderText)
                     End If
                 Next
 
@@ -700,8 +702,7 @@ Module Module1
         newprocess.WorkingDirectory = HomeFolder
 
         If getoutput Then
-            ' Asking for output forces a wait, because output is read only after the process
-            ' exits.
+            ' Asking for output forces a wait for the process to exit.
             wait = True
             newprocess.RedirectStandardOutput = True
             newprocess.RedirectStandardError = True
@@ -716,9 +717,14 @@ Module Module1
         End Try
 
         If getoutput Then
-            startprocess.WaitForExit()
+            ' Standard error is read alongside standard output, so that neither pipe fills up and
+            ' holds the process.
+            Dim errread As Task(Of String) = startprocess.StandardError.ReadToEndAsync
             stdout = startprocess.StandardOutput.ReadToEnd
-            stderr = startprocess.StandardError.ReadToEnd
+            stderr = errread.Result
+        End If
+        If wait Then
+            startprocess.WaitForExit()
         End If
 
     End Sub
@@ -836,7 +842,6 @@ Module Module1
         stdout = ""
         stderr = ""
 
-        Dim errfile As String, outfile As String
         Dim cmdline As String = ""
 
         ' put quotes around any parameter with spaces or semicolons
@@ -860,20 +865,7 @@ Module Module1
         Dim exefile As String = HomeFolder & "\" & "cp30c.http.exe"
 
         If wait Then
-            ' redirect output to temp files
-            outfile = System.IO.Path.GetTempFileName() : errfile = System.IO.Path.GetTempFileName()
-            If InStr(outfile, " ") > 0 Then
-                cmdline = cmdline & " " & ">" & QUOTE & outfile & QUOTE
-            Else
-                cmdline = cmdline & " " & ">" & outfile
-            End If
-
-            If InStr(errfile, " ") > 0 Then
-                cmdline = cmdline & " " & "2>" & QUOTE & errfile & QUOTE
-            Else
-                cmdline = cmdline & " " & "2>" & errfile
-            End If
-
+            ' No shell runs the server here: ShellRun reads its output and error output itself.
             FormMain.Cursor = Cursors.WaitCursor
 
         Else

@@ -38,14 +38,14 @@ Public Class RuleTests
     <Fact>
     Public Sub WrittenValuesReadBackWithTheirEscapes()
         Dim ini As String = Path.GetTempFileName()
-        Module1.WriteINI(ini, "one", "path", "c:\dir" & vbCrLf & "next")
+        Module1.WriteINI(ini, "one", "path", "c:\new" & vbCrLf & "next")
         Module1.WriteINI(ini, "two", "Key", "b")
         Module1.WriteINI(ini, "one", "key", "a")
-        Assert.Equal("c:\dir" & vbCrLf & "next", Module1.ReadINI(ini, "one", "PATH", "", True))
+        Assert.Equal("c:\new" & vbCrLf & "next", Module1.ReadINI(ini, "one", "PATH", "", True))
         Assert.Equal("a", Module1.ReadINI(ini, "one", "key"))
         Assert.Equal("b", Module1.ReadINI(ini, "two", "key"))
         Assert.Equal("none", Module1.ReadINI(ini, "One", "key", "none"))
-        Assert.Contains("path=c:\\dir\r\nnext", File.ReadAllText(ini))
+        Assert.Contains("path=c:\\new\r\nnext", File.ReadAllText(ini))
         File.Delete(ini)
     End Sub
 

@@ -55,6 +55,20 @@ Public Class ServerTests
     End Sub
 
     <Fact>
+    Public Sub ShellRunWaitsForTheCommandAndReadsAllItsOutput()
+        Dim done As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
+        Module1.ShellRun("sh", "-c ""sleep 1; touch " & done & """", False, True, True)
+        Assert.True(File.Exists(done))
+        File.Delete(done)
+
+        Dim results As String = "", errors As String = ""
+        Dim run As Task = Task.Run(Sub() Module1.ShellRun("sh", "-c ""head -c 100000 /dev/zero | tr '\0' e >&2; echo done""", False, True, True, True, results, errors))
+        Assert.True(run.Wait(10000))
+        Assert.Equal("done" & vbLf, results)
+        Assert.Equal(100000, errors.Length)
+    End Sub
+
+    <Fact>
     Public Sub PanelShowsCaptionsAndFollowsTheServer()
         Dim form As New FormMain()
         form.Show()

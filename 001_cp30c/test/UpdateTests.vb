@@ -7,26 +7,21 @@ Public Class UpdateTests
         Panel.Start()
     End Sub
 
-    ' Under Mono, File.Exists("updates\cp30c.setup.exe") looks for a file of that very name, so the
-    ' installer goes under updates/ and a link of that name stands beside it, as README says.
+    ' The installer is looked for under updates in the program folder, whatever the current folder.
     <Fact>
-    Public Sub UpdateIsOfferedOnlyWhenTheInstallerIsInTheCurrentFolder()
-        Dim folder As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
-        Dim current As String = Environment.CurrentDirectory
-        Directory.CreateDirectory(folder)
-        Environment.CurrentDirectory = folder
+    Public Sub UpdateIsOfferedOnlyWhenTheInstallerIsInTheProgramFolder()
+        Dim updates As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "updates")
         Dim form As New FormMain()
         form.Show()
         Try
             Assert.False(form.ButtonUpdate.Enabled)
 
-            Directory.CreateDirectory("updates")
-            File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "cp30c.setup.exe"), "updates/cp30c.setup.exe")
-            Process.Start(New ProcessStartInfo("ln", "-s updates/cp30c.setup.exe ""updates\cp30c.setup.exe""") With {.UseShellExecute = False}).WaitForExit()
+            Directory.CreateDirectory(updates)
+            File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "cp30c.setup.exe"), Path.Combine(updates, "cp30c.setup.exe"))
             Assert.True(Panel.WaitFor(Function() form.ButtonUpdate.Enabled))
         Finally
             form.Close()
-            Environment.CurrentDirectory = current
+            Directory.Delete(updates, True)
         End Try
     End Sub
 

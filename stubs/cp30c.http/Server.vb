@@ -19,8 +19,7 @@ Module Server
                 Case "-lang"
                     i += 1
                 Case Else
-                    ' RunClient adds redirections, which reach here as words when no shell runs it.
-                    If Not (args(i).StartsWith(">") OrElse args(i).StartsWith("2>")) Then unknown.Add(args(i))
+                    unknown.Add(args(i))
             End Select
             i += 1
         End While
