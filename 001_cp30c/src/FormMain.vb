@@ -9,7 +9,7 @@ Public Class FormMain
         ' sits 5 pixels past its right edge.
         TextPort.Left = LabelPort.Left + LabelPort.Width + 5
         TextPort.Top = LabelPort.Top
-        TextPort.Text = ReadINI(LocalINI, "httpd", "port", "27084", False)
+        TextPort.Text = ReadINI(LocalINI, "httpd", "port", DEFPORT, False)
         EnableForm()
     End Sub
 
@@ -19,28 +19,27 @@ Public Class FormMain
     End Sub
 
     Private Sub EnableForm()
-        Dim b As Boolean = True
         ' Restarting the timer here means the next refresh comes a full 1000 ms after this one.
         Timer1.Stop()
         Me.Cursor = Cursors.Default
         If (IsServerRunning()) Then
-            ButtonPass.Enabled = b And AdminUser
+            ButtonPass.Enabled = AdminUser
             ButtonStart.Enabled = False
-            ButtonStop.Enabled = b And AdminUser
+            ButtonStop.Enabled = AdminUser
             ButtonAccess.Enabled = True
             ' The port can be saved only while the server is stopped.
             ButtonSave.Enabled = False
         Else
             ButtonPass.Enabled = False
-            ButtonStart.Enabled = b And AdminUser
+            ButtonStart.Enabled = AdminUser
             ButtonStop.Enabled = False
             ButtonAccess.Enabled = False
-            ButtonSave.Enabled = b And AdminUser
+            ButtonSave.Enabled = AdminUser
         End If
 
         If (IsAdminUser()) Then
             ButtonAdmin.Enabled = False
-            ButtonUpdate.Enabled = b And File.Exists(HomeFolder & "\updates\cp30c.setup.exe")
+            ButtonUpdate.Enabled = File.Exists(HomeFolder & "\" & UPDATER)
         Else
             ButtonAdmin.Enabled = True
             ButtonUpdate.Enabled = False
@@ -68,7 +67,7 @@ Public Class FormMain
 
     Private Sub ButtonAccess_Click(sender As Object, e As EventArgs) Handles ButtonAccess.Click
         Dim host As String = "localhost"
-        Dim port As String = ReadINI(LocalINI, "httpd", "port", "27084", True)
+        Dim port As String = ReadINI(LocalINI, "httpd", "port", DEFPORT, True)
         Dim url As String = "http://" + host + ":" + port
         Dim startInfo As New ProcessStartInfo With {
             .UseShellExecute = True,
@@ -109,7 +108,7 @@ Public Class FormMain
         If (MsgBox(GetMsg(Me.Name, "msgupdate", ""), MsgBoxStyle.YesNo, QuestionTitle) = MsgBoxResult.Yes) Then
             Me.Cursor = Cursors.WaitCursor
             DisableForm()
-            Process.Start(HomeFolder & "\updates\cp30c.setup.exe", "/SILENT /NORESTART /CLOSEAPPLICATIONS /SP-")
+            Process.Start(HomeFolder & "\" & UPDATER, "/SILENT /NORESTART /CLOSEAPPLICATIONS /SP-")
             ' Process.Start does not wait, so the panel exits while setup runs.
             Application.Exit()
         End If

@@ -115,7 +115,7 @@ Module Module1
             UninstallService()
             Application.Exit()
         ElseIf ArgExists("installstartup") Then
-            CreateShortCut(StartupLinkFile, "RensaVio 3.0 Client", "/start")
+            CreateShortCut(StartupLinkFile, STARTUPLINK, "/start")
             Application.Exit()
         ElseIf ArgExists("uninstallstartup") Then
             ' Kill throws if the shortcut is absent; that is ignored.
@@ -395,7 +395,7 @@ Module Module1
             ' FileShare.ReadWrite allows reading a file another process holds open for writing.
             ' Missing, unreadable and empty files all return "".
             Using f As FileStream = File.Open(filename, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
-                If f.Length = CType(0, Long) Then
+                If f.Length = 0 Then
                     Return ""
                 End If
                 ReDim buf(CType(f.Length, Integer) - 1)
@@ -410,8 +410,7 @@ Module Module1
     End Function
 
     Friend Sub PutFile(filename As String, content As String)
-        Dim enc As Encoding = utf8
-        File.WriteAllBytes(filename, enc.GetBytes(content))
+        File.WriteAllBytes(filename, utf8.GetBytes(content))
     End Sub
 
 
@@ -484,7 +483,7 @@ Module Module1
         ' If the values not present, return the default 
         If RegVal = "" Then RegVal = "100,100,640,480,1"
 
-        Dim WorkL As Integer = Screen.GetWorkingArea(F).Width
+        Dim WorkW As Integer = Screen.GetWorkingArea(F).Width
         Dim WorkH As Integer = Screen.GetWorkingArea(F).Height
         ' A short or malformed stored value throws partway through. Fields already set keep their
         ' values and the error is ignored.
@@ -503,14 +502,14 @@ Module Module1
             If F.WindowState = FormWindowState.Minimized Then
                 F.WindowState = FormWindowState.Normal
             End If
-            F.Width = Math.Min(F.Width, WorkL)
+            F.Width = Math.Min(F.Width, WorkW)
             F.Height = Math.Min(F.Height, WorkH)
             If F.Left < 0 Then F.Left = 0
             If F.Top < 0 Then F.Top = 0
             ' A form more than half past the right or bottom edge is moved flush with it. With
-            ' WorkL 1920, Left 1700 and Width 640, 1700 + 320 exceeds 1920, so Left becomes 1280.
-            If F.Left + F.Width / 2 > WorkL Then
-                F.Left = WorkL - F.Width
+            ' WorkW 1920, Left 1700 and Width 640, 1700 + 320 exceeds 1920, so Left becomes 1280.
+            If F.Left + F.Width / 2 > WorkW Then
+                F.Left = WorkW - F.Width
             End If
             If F.Top + F.Height / 2 > WorkH Then
                 F.Top = WorkH - F.Height
@@ -633,7 +632,7 @@ Module Module1
         Catch
         End Try
 
-        If ServerProcess() > CType(0, UInteger) Then
+        If ServerProcess() > 0 Then
             Return True
         Else
             Return False
@@ -646,7 +645,7 @@ Module Module1
 
         If Not IsServerRunning() Then
             If IsService() Then
-                ShellRun("net", "start cp30c_svc", True, True, True)
+                ShellRun("net", "start " & SERVICENAME, True, True, True)
             Else
                 StartServer()
             End If
@@ -731,7 +730,7 @@ Module Module1
 
     Friend Sub StopServerOrService()
         If IsService() Then
-            ShellRun("net", "stop cp30c_svc", True, True, True)
+            ShellRun("net", "stop " & SERVICENAME, True, True, True)
         Else
             StopServer()
         End If
@@ -742,7 +741,7 @@ Module Module1
         Dim pid As UInt32
         pid = ServerProcess()
 
-        If pid > CType(0, UInteger) Then
+        If pid > 0 Then
 
             ' The die file asks the server to stop. Only if it is still running two seconds later
             ' is it killed.
@@ -752,7 +751,7 @@ Module Module1
 
             pid = ServerProcess()
 
-            If pid > CType(0, UInteger) Then
+            If pid > 0 Then
                 System.Diagnostics.Process.GetProcessById(pid).Kill()
             End If
 
@@ -810,7 +809,7 @@ Module Module1
         Dim result As Boolean = False
         Dim basekey As RegistryKey = Registry.LocalMachine
         ' Only the presence of the service key decides; the service's state is not checked.
-        Dim serskey As RegistryKey = basekey.OpenSubKey("SYSTEM\CurrentControlSet\Services\cp30c_svc")
+        Dim serskey As RegistryKey = basekey.OpenSubKey("SYSTEM\CurrentControlSet\Services\" & SERVICENAME)
         If serskey IsNot Nothing Then
             result = True
         End If
@@ -827,7 +826,7 @@ Module Module1
 
         ' ObjectName holds the account the service logs on as. "" is returned when the key or
         ' value is missing.
-        Dim retval As Object = Registry.GetValue("HKEY_LOCAL_MACHINE\SYSTEM\CurrentControlSet\Services\cp30c_svc", "ObjectName", "")
+        Dim retval As Object = Registry.GetValue("HKEY_LOCAL_MACHINE\SYSTEM\CurrentControlSet\Services\" & SERVICENAME, "ObjectName", "")
         If retval Is Nothing Then
             retval = ""
         End If
@@ -862,7 +861,7 @@ Module Module1
             cmdline = cmdline & " " & "-lang" & " " & Language
         End If
 
-        Dim exefile As String = HomeFolder & "\" & "cp30c.http.exe"
+        Dim exefile As String = HomeFolder & "\" & CPHTTP
 
         If wait Then
             ' No shell runs the server here: ShellRun reads its output and error output itself.
@@ -922,10 +921,10 @@ Module Module1
 
     Friend Sub RunAsAdmin()
 
-        Dim prj As ProcessStartInfo = New ProcessStartInfo(Application.ExecutablePath)
+        Dim startInfo As ProcessStartInfo = New ProcessStartInfo(Application.ExecutablePath)
         Dim argstr As String = ""
 
-        prj.UseShellExecute = True
+        startInfo.UseShellExecute = True
 
 
         If Environment.GetCommandLineArgs.Length > 0 Then
@@ -933,14 +932,14 @@ Module Module1
                 ' put quotes around any parameter with spaces
                 argstr = Environment.GetCommandLineArgs(i)
                 If argstr.Contains(" ") Then argstr = QUOTE & argstr & QUOTE
-                prj.Arguments &= argstr & " "
+                startInfo.Arguments &= argstr & " "
             Next
         End If
 
         ' The runas verb requires UseShellExecute to be True.
-        prj.Verb = "runas"
+        startInfo.Verb = "runas"
         Try
-            System.Diagnostics.Process.Start(prj)
+            System.Diagnostics.Process.Start(startInfo)
             ' Exits only if the elevated launch started. A refused elevation throws, and this
             ' instance keeps running.
             Application.Exit()
@@ -1046,7 +1045,7 @@ Module Module1
         QuestionTitle = GetMsg("FormMain", "QuestionTitle")
         ErrorTitle = GetMsg("FormMain", "ErrorTitle")
 
-        StartupLinkFile = Environment.GetFolderPath(Environment.SpecialFolder.Startup) & "\" & "RensaVio 3.0 Client.lnk"
+        StartupLinkFile = Environment.GetFolderPath(Environment.SpecialFolder.Startup) & "\" & STARTUPLINK & ".lnk"
 
     End Sub
 
