@@ -23,8 +23,8 @@ Module Program
     Dim TxtPages() As String
     Dim AllLines() As String
     Dim DocLine As Integer
-    Dim MaxRows = 0
-    Dim MaxCols = 0
+    Dim MaxRows As Integer = 0
+    Dim MaxCols As Integer = 0
     Dim PrintFont As Font
     Dim settings As PrinterSettings
     Dim Pts As Single = 12.0F
@@ -49,7 +49,7 @@ Module Program
     Dim filename As String = ""
     Dim printername As String = ""
     Dim title As String = ""
-    Dim utf8 = Encoding.UTF8
+    Dim utf8 As Encoding = Encoding.UTF8
     Dim debugmode As Boolean = False
     Dim Pid As Integer = Process.GetCurrentProcess().Id
 
@@ -175,13 +175,10 @@ Module Program
     ''' Print a PDF using O2S Components PDFRender4NET.
     ''' </summary>
     Function PrintPDF() As String
-        Dim printreturn As String
-
         Dim PS As New PrinterSettings
         PS.PrinterName = printername
         If Not PS.IsValid Then
-            printreturn = "permerr-printer" + vbTab + printername
-            Return printreturn
+            Return "permerr-printer" + vbTab + printername
         End If
 
         'Apply print configuration
@@ -290,11 +287,9 @@ Module Program
         Try
             PDFFile.Print(O2SPS)
         Catch ex As Exception
-            printreturn = "permerr-driverfailure" + vbTab + ex.Message
-            Return printreturn
+            Return "permerr-driverfailure" + vbTab + ex.Message
         End Try
-        printreturn = ""
-        Return printreturn
+        Return ""
     End Function
 
     ''' <summary>
@@ -543,8 +538,6 @@ PrintComplete:
                 percent = Math.Min(p1, p2)
                 Dim W As Integer = CInt(percent * DocImage.Width)
                 Dim H As Integer = CInt(percent * DocImage.Height)
-                Dim Xoff As Integer = CInt((e.PageBounds.Width - e.MarginBounds.Width) / 2)
-                Dim Yoff As Integer = CInt((e.PageBounds.Height - e.MarginBounds.Height) / 2)
                 e.Graphics.DrawImage(DocImage, 0, 0, W, H)
 
                 'Since printing is asynchronous, HasMorePages controls when next
@@ -556,8 +549,8 @@ PrintComplete:
                 End If
             Case "txt"
                 'By MarginBounds we can use left/top but bottom/right includes total pageheight and width
-                Dim topMargin2 As Single = Math.Max(e.MarginBounds.Top, PD.DefaultPageSettings.HardMarginY)
-                Dim leftMargin2 As Single = Math.Max(e.MarginBounds.Left, PD.DefaultPageSettings.HardMarginX)
+                Dim yPos As Single = Math.Max(e.MarginBounds.Top, PD.DefaultPageSettings.HardMarginY)
+                Dim leftMargin As Single = Math.Max(e.MarginBounds.Left, PD.DefaultPageSettings.HardMarginX)
                 If HasFF Then
                     'Handles form feeds as chr(12) characters.
                     'Spacing adjusted to use form feed (page breaks).
@@ -565,10 +558,10 @@ PrintComplete:
                     Dim xi = 0
                     ' On a form-feed page, lines below MarginBounds.Bottom are not carried over.
                     ' The next page starts with the next form-feed section.
-                    Do While topMargin2 < e.MarginBounds.Bottom And xi < TextLines.Length
-                        e.Graphics.DrawString(TextLines(xi), PrintFont, System.Drawing.Brushes.Black, leftMargin2, topMargin2)
+                    Do While yPos < e.MarginBounds.Bottom And xi < TextLines.Length
+                        e.Graphics.DrawString(TextLines(xi), PrintFont, System.Drawing.Brushes.Black, leftMargin, yPos)
                         xi += 1
-                        topMargin2 += PrintFont.GetHeight(e.Graphics)
+                        yPos += PrintFont.GetHeight(e.Graphics)
                     Loop
                     DocPage += 1
                     If DocPage < TxtPages.Length Then
@@ -578,10 +571,10 @@ PrintComplete:
                     End If
                 Else
                     'This handles text with no page breaks
-                    Do While topMargin2 < e.MarginBounds.Bottom And DocLine < AllLines.Length
-                        e.Graphics.DrawString(AllLines(DocLine), PrintFont, System.Drawing.Brushes.Black, leftMargin2, topMargin2)
+                    Do While yPos < e.MarginBounds.Bottom And DocLine < AllLines.Length
+                        e.Graphics.DrawString(AllLines(DocLine), PrintFont, System.Drawing.Brushes.Black, leftMargin, yPos)
                         DocLine += 1
-                        topMargin2 += PrintFont.GetHeight(e.Graphics)
+                        yPos += PrintFont.GetHeight(e.Graphics)
                     Loop
                     If DocLine < AllLines.Length Then
                         e.HasMorePages = True
@@ -596,29 +589,29 @@ PrintComplete:
         'filename may be the file contents if the file does not exist.
         'works with up to two copies of the file including sections for different printers that have the same name.
 
-        Static printerfile As String = ""
-        Static inifile As String = ""
+        Static lastfile As String = ""
+        Static lastcontents As String = ""
 
         If forceload Then
-            printerfile = ""
-            inifile = ""
+            lastfile = ""
+            lastcontents = ""
         End If
         Dim FContents As String
         ' The last file read is cached in the statics, so repeated lookups in the same file skip
         ' the disk. forceload clears that cache.
         If File.Exists(filename) Then
-            If printerfile <> filename Then
+            If lastfile <> filename Then
                 FContents = vbCrLf + GetFile(filename)
             Else
-                FContents = inifile
+                FContents = lastcontents
             End If
-            printerfile = filename
-            inifile = FContents
+            lastfile = filename
+            lastcontents = FContents
         Else
             ' When no such file exists, the filename argument itself is searched as the INI text.
             FContents = vbCrLf + filename
-            printerfile = ""
-            inifile = ""
+            lastfile = ""
+            lastcontents = ""
         End If
 
         ' The leading vbCrLf lets a section on the first line match. Section names are matched
@@ -712,10 +705,10 @@ PrintComplete:
                 Dim pdrv As String = ""
                 Dim ppor As String = ""
                 Dim psrc As String = ""
-                Dim pcol2 As Integer = 0 'Color=1 Monochrome=0
-                Dim pcol3 As Integer = 0 'Collate supported
+                Dim pcolor As Integer = 0 'Color=1 Monochrome=0
+                Dim pcollate As Integer = 0 'Collate supported
                 Dim pdup As Integer = 0 'Duplex supported
-                Dim pptr As String = ""
+                Dim pmedia As String = ""
 
                 Dim PDetailsKey As String = ListKey + "\" + name + "\DsSpooler"
                 ' driverName and portName are read from the DsSpooler subkey. Only the first port
@@ -739,9 +732,9 @@ PrintComplete:
                             If Not PrinterMedia Is Nothing Then
                                 For PP = 0 To PrinterMedia.Length - 1
 
-                                    pptr += PrinterMedia(PP) + ","
+                                    pmedia += PrinterMedia(PP) + ","
                                 Next
-                                pptr = pptr.TrimEnd(",")
+                                pmedia = pmedia.TrimEnd(",")
                             End If
                             Dim PaperBin = CType(PDriver.GetValue("printBinNames"), String())
                             If Not PaperBin Is Nothing Then
@@ -756,10 +749,10 @@ PrintComplete:
                             Dim pc = CType(PDriver.GetValue("printColor"), Byte())
                             ' These binary values count as supported only when their first byte is
                             ' 1.
-                            If Not pc Is Nothing Then If pc(0) = 1 Then pcol2 = 1
+                            If Not pc Is Nothing Then If pc(0) = 1 Then pcolor = 1
 
                             Dim pt = CType(PDriver.GetValue("printCollate"), Byte())
-                            If Not pt Is Nothing Then If pt(0) = 1 Then pcol3 = 1
+                            If Not pt Is Nothing Then If pt(0) = 1 Then pcollate = 1
 
                             Dim pdm = CType(PDriver.GetValue("printDuplexSupported"), Byte())
                             If Not pdm Is Nothing Then If pdm(0) = 1 Then pdup = 1
@@ -770,7 +763,7 @@ PrintComplete:
                         ' Each line holds name, "driver port", bins, colour, collate, duplex and
                         ' media, separated by tabs and ending in LF. Lists inside a field are
                         ' comma-separated.
-                        output += name + vbTab + pdrv + " " + ppor + vbTab + psrc + vbTab + CStr(pcol2) + vbTab + CStr(pcol3) + vbTab + CStr(pdup) + vbTab + pptr + vbLf
+                        output += name + vbTab + pdrv + " " + ppor + vbTab + psrc + vbTab + CStr(pcolor) + vbTab + CStr(pcollate) + vbTab + CStr(pdup) + vbTab + pmedia + vbLf
                     End If
                 End If
             Next
