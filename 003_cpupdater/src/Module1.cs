@@ -6,7 +6,6 @@ using System.Threading;
 using System.Linq;
 using System.ComponentModel;
 using Microsoft.VisualBasic;
-using Microsoft.VisualBasic.CompilerServices;
 
 namespace cpupdater
 {
@@ -18,7 +17,7 @@ namespace cpupdater
         const string MSGPFX = "CirrusPrint Client ";
         static string LogFile;
         static StreamWriter LogWriter;
-        static object Installer = @"updates\cp30c.setup.exe";
+        static string Installer = @"updates\cp30c.setup.exe";
 
         [STAThread]
         public static void Main()
@@ -64,15 +63,15 @@ namespace cpupdater
                 return;
             }
 
-            if (!File.Exists(Conversions.ToString(Installer)))
+            if (!File.Exists(Installer))
             {
-                LogMsg("CirrusPrint Client update: no installer present");
+                LogMsg(MSGPFX + "update: no installer present");
                 return;
             }
 
             if (ArgExists("run"))
             {
-                LogMsg("CirrusPrint Client Starting automatic update process");
+                LogMsg(MSGPFX + "Starting automatic update process");
                 // The service is started again only if it was stopped; if StopProgs fails the
                 // installer is skipped but the service still restarts.
                 if (StopServer())
@@ -81,7 +80,7 @@ namespace cpupdater
                     {
                         RunInstaller();
                     }
-                    LogMsg("CirrusPrint Client Starting server back up");
+                    LogMsg(MSGPFX + "Starting server back up");
                     Process.Start(Path.GetDirectoryName(ThisProg) + @"\cp30c.exe", "/start");
                 }
             }
@@ -100,10 +99,9 @@ namespace cpupdater
                 string arg = "";
                 if (Environment.GetCommandLineArgs().Length > 0)
                 {
-                    int loopTo = (Environment.GetCommandLineArgs().Length - 1);
                     // Index 0 is the program path, so copying starts at 1; arguments containing a
                     // space are quoted again so they survive being joined into one string.
-                    for (int i = 1; i <= loopTo; ++i)
+                    for (int i = 1; i < Environment.GetCommandLineArgs().Length; ++i)
                     {
                         arg = Environment.GetCommandLineArgs()[i];
                         if (arg.Contains(" "))
@@ -111,7 +109,7 @@ namespace cpupdater
                             arg = "\"" + arg + "\"";
                         }
                         args = args + arg + " ";
-                    };
+                    }
                 }
 
                 Process.Start(updater, args);
@@ -169,7 +167,7 @@ namespace cpupdater
             }
             catch (Exception ex)
             {
-                LogMsg("CirrusPrint Client Error stopping service " + ex.Message);
+                LogMsg(MSGPFX + "Error stopping service " + ex.Message);
                 return false;
             }
             var procs = Process.GetProcessesByName("cp30c.http");
@@ -196,12 +194,12 @@ namespace cpupdater
             // check.
             if (procs.Length == 0)
             {
-                LogMsg("CirrusPrint Client service process stopped");
+                LogMsg(MSGPFX + "service process stopped");
                 return true;
             }
             else
             {
-                LogMsg("CirrusPrint Client service process did not stop");
+                LogMsg(MSGPFX + "service process did not stop");
                 return false;
             }
 
@@ -220,11 +218,11 @@ namespace cpupdater
                 {
                     proc.Kill();
                     proc.WaitForExit();
-                    LogMsg("CirrusPrint Client killed cpprint.exe " + proc.Id);
+                    LogMsg(MSGPFX + "killed cpprint.exe " + proc.Id);
                 }
                 catch (Exception ex)
                 {
-                    LogMsg("CirrusPrint Client unable to kill cpprint.exe " + proc.Id);
+                    LogMsg(MSGPFX + "unable to kill cpprint.exe " + proc.Id);
                     return false;
                 }
 
@@ -245,11 +243,11 @@ namespace cpupdater
                         proc.Kill();
                         proc.WaitForExit();
                     }
-                    LogMsg("CirrusPrint Client closed or killed cp30c.exe " + proc.Id);
+                    LogMsg(MSGPFX + "closed or killed cp30c.exe " + proc.Id);
                 }
                 catch (Exception ex)
                 {
-                    LogMsg("CirrusPrint Client unable to kill cp30c.exe " + proc.Id);
+                    LogMsg(MSGPFX + "unable to kill cp30c.exe " + proc.Id);
                     return false;
                 }
 
@@ -266,16 +264,16 @@ namespace cpupdater
             {
                 // The /dir value is quoted so an install folder containing spaces stays one
                 // argument; the install goes into this program's own folder.
-                Process proc = Process.Start(Conversions.ToString(Installer),
+                Process proc = Process.Start(Installer,
                     "/SILENT /NORESTART /SUPPRESSMSGBOXES /SP " + @"/dir=""" + 
                     Path.GetDirectoryName(ThisProg) + @"""");
                 proc.WaitForExit();
                 // A nonzero exit code is only logged; the method still returns true.
-                LogMsg("CirrusPrint Client ran installer process, exit code=" + proc.ExitCode);
+                LogMsg(MSGPFX + "ran installer process, exit code=" + proc.ExitCode);
             }
             catch (Exception ex)
             {
-                LogMsg("CirrusPrint Client error running installer process " + ex.Message);
+                LogMsg(MSGPFX + "error running installer process " + ex.Message);
                 return false;
             }
 
@@ -288,14 +286,14 @@ namespace cpupdater
         {
             // Only one leading - or / is removed; the comparison then accepts either prefix on the
             // command line.
-            if (Strings.InStr("-/", Strings.Left(argname, 1), Microsoft.VisualBasic.CompareMethod.Binary) > 0)
+            if (Strings.InStr("-/", Strings.Left(argname, 1)) > 0)
                 argname = Strings.Mid(argname, 2);
             argname = Strings.LCase(argname);
             string[] cmdlineArgs = System.Environment.GetCommandLineArgs();
             foreach (string cmdarg in cmdlineArgs)
-                if (Operators.CompareString(Strings.LCase(cmdarg), "-" + argname, false) == 0)
+                if (Strings.LCase(cmdarg) == "-" + argname)
                     return true;
-                else if (Operators.CompareString(Strings.LCase(cmdarg), "/" + argname, false) == 0)
+                else if (Strings.LCase(cmdarg) == "/" + argname)
                     return true;
             return false;
         }
@@ -304,27 +302,23 @@ namespace cpupdater
         // argname may be with or without leading - or /
         internal static string ArgValue(string argname)
         {
-            int i;
             if (System.Environment.GetCommandLineArgs().Length < 2)
             {
                 return "";
             }
 
-            if (Strings.InStr("-/", Strings.Left(argname, 1), Microsoft.VisualBasic.CompareMethod.Binary) > 0)
+            if (Strings.InStr("-/", Strings.Left(argname, 1)) > 0)
                 argname = Strings.Mid(argname, 2);
             argname = Strings.LCase(argname);
             string[] cmdlineArgs = System.Environment.GetCommandLineArgs();
+            // Stops one before the last argument so there is always a following value to
+            // return; a name given last yields "".
+            for (int i = 0; i < cmdlineArgs.Length - 1; i++)
             {
-                // Stops one before the last argument so there is always a following value to
-                // return; a name given last yields "".
-                int loopTo = (cmdlineArgs.Length - 2);
-                for (i = 0; i <= loopTo; i++)
+                string arg = cmdlineArgs[i];
+                if (Strings.LCase(arg) == "-" + argname | Strings.LCase(arg) == "/" + argname)
                 {
-                    string arg = cmdlineArgs[i];
-                    if (Operators.CompareString(Strings.LCase(arg), "-" + argname, false) == 0 | Operators.CompareString(Strings.LCase(arg), "/" + argname, false) == 0)
-                    {
-                        return cmdlineArgs[i + 1];
-                    }
+                    return cmdlineArgs[i + 1];
                 }
             }
 
@@ -368,15 +362,14 @@ namespace cpupdater
             // Add any command line arguments.
             if (System.Environment.GetCommandLineArgs().Length > 0)
             {
-                int loopTo = (System.Environment.GetCommandLineArgs().Length - 1);
-                for (int i = 1; i <= loopTo; ++i)
+                for (int i = 1; i < System.Environment.GetCommandLineArgs().Length; ++i)
                 {
                     arg = System.Environment.GetCommandLineArgs()[i];
                     if (arg.Contains(" "))
                         arg = @"""" + arg + @"""";
                     
                     proc.Arguments += arg + " ";
-                };
+                }
             }
 
 
